@@ -1,3 +1,5 @@
+Imports MySql.Data.MySqlClient
+
 Namespace POSMySQL.POSControl
 
     Public Class CDBUtil

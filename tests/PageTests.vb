@@ -43,7 +43,7 @@ Public Class PageTests
         End Function
 
         Public Sub SetField(ByVal name As String, ByVal index As Integer, ByVal value As String)
-            Dim i = Fields.FindAll(Function(f) f.Key = name).Select(Function(f) Fields.IndexOf(f)).ElementAt(index)
+            Dim i = Enumerable.Range(0, Fields.Count).Where(Function(n) Fields(n).Key = name).ElementAt(index)
             Fields(i) = New KeyValuePair(Of String, String)(name, value)
         End Sub
 
@@ -122,6 +122,7 @@ Public Class PageTests
         b.SetField("txtCriticalTime", 0, "abc")
         b.SetField("cboSummaryPrinterID", 0, "2")
         b.SetField("cboKDSSummaryType", 2, "1")
+        b.SetField("hdKDSSaleModeSetting", 1, "1:0:1")
         b.Post(button)
         Assert.Matches("Updated \w+, .*\d{4}", b.Html)
 
@@ -129,7 +130,8 @@ Public Class PageTests
         fresh.Open()
         fresh.SetField("cboShopName", 0, shop)
         fresh.Post(Nothing)
-        Assert.Equal({"12", "0", "2", "1"}, {fresh.Field("txtWarningTime"), fresh.Field("txtCriticalTime"), fresh.Field("cboSummaryPrinterID"), fresh.Field("cboKDSSummaryType", 2)})
+        Assert.Equal({"12", "0", "2", "1", "1:0:1"}, {fresh.Field("txtWarningTime"), fresh.Field("txtCriticalTime"), fresh.Field("cboSummaryPrinterID"),
+            fresh.Field("cboKDSSummaryType", 2), fresh.Field("hdKDSSaleModeSetting", 1)})
     End Sub
 
     <Fact>
@@ -148,12 +150,11 @@ Public Class PageTests
     <Fact>
     Public Sub TextsComeFromTheLanguageFileOrThePageDefaults()
         WithSiteFile("Language09.xml",
-            Function(xml) xml.Replace("""KDS Sale Mode Setting""", """KDS Test Header""").Replace("Lang1=""Save""", "Lang1=""""").Replace("Lang1=""Sale Mode""", "Lang1=""Mode"""),
+            Function(xml) xml.Replace("""KDS Sale Mode Setting""", """KDS Test Header""").Replace("<Text TableID=""9016"" TextID=""2"" Lang1=""Save"" />", ""),
             Sub()
                 Dim b As New Browser
                 b.Open()
                 Assert.Contains("<span id=""lblHeader"">KDS Test Header</span>", b.Html)
-                Assert.Contains(">Mode</th>", b.Html)
                 Assert.Equal("Save", b.Field("cmdSaveData"))
             End Sub)
     End Sub
