@@ -24,7 +24,7 @@ Namespace BackOfficeSettingSQL
         End Function
 
         Public Shared Sub DeleteKDSSaleModeSettingFromGroupOfShop(ByVal dbUtil As CDBUtil, ByVal cnn As MySqlConnection, ByVal trans As MySqlTransaction, ByVal shopIDs As String)
-            dbUtil.sqlExecute("DELETE FROM kdssalemodesetting WHERE FIND_IN_SET(ProductLevelID, REPLACE(@ShopIDs, ' ', '')) > 0", cnn, trans, New MySqlParameter("@ShopIDs", shopIDs))
+            dbUtil.ExecuteSQL("DELETE FROM kdssalemodesetting WHERE FIND_IN_SET(ProductLevelID, REPLACE(@ShopIDs, ' ', '')) > 0", cnn, trans, New MySqlParameter("@ShopIDs", shopIDs))
         End Sub
 
         'One row of the INSERT's value list; the page joins the rows with ", "
@@ -37,7 +37,7 @@ Namespace BackOfficeSettingSQL
         End Function
 
         Public Shared Sub InsertKDSSaleModePropertySetting(ByVal dbUtil As CDBUtil, ByVal cnn As MySqlConnection, ByVal trans As MySqlTransaction, ByVal rows As String)
-            dbUtil.sqlExecute("INSERT INTO kdssalemodesetting (SaleModeID, ProductLevelID, KDSHeaderWarningTime, KDSHeaderCriticalTime, " &
+            dbUtil.ExecuteSQL("INSERT INTO kdssalemodesetting (SaleModeID, ProductLevelID, KDSHeaderWarningTime, KDSHeaderCriticalTime, " &
                 "IsPrintToPrinter, IsPrintSummaryToPrinter, SummaryPrinterID, InsertDataToKDSTransactionAfterPaid, DisplayTimeInScreenAfterFinish, " &
                 "KDSSummaryType, KDSPrintForm, IsPrintKDSOrderNo, InsertKDSWhenAddOrder) VALUES " & rows, cnn, trans)
         End Sub

@@ -27,7 +27,7 @@ Namespace POSMySQL.POSControl
             Return dt
         End Function
 
-        Public Function sqlExecute(ByVal sql As String, ByVal cnn As MySqlConnection, ByVal trans As MySqlTransaction, ByVal ParamArray params() As MySqlParameter) As Integer
+        Public Function ExecuteSQL(ByVal sql As String, ByVal cnn As MySqlConnection, ByVal trans As MySqlTransaction, ByVal ParamArray params() As MySqlParameter) As Integer
             Return NewCommand(sql, cnn, trans, params).ExecuteNonQuery()
         End Function
 
