@@ -14,7 +14,7 @@ Namespace POSBackOfficeReport
 
         'The text of textID in the language column, or defaultText where the file has none
         Public Shared Function GetLanguageText(ByVal dt As DataTable, ByVal textID As Integer, ByVal columnName As String, ByVal defaultText As String) As String
-            If dt Is Nothing OrElse Not dt.Columns.Contains(columnName) Then
+            If Not dt.Columns.Contains(columnName) Then
                 Return defaultText
             End If
             For Each row As DataRow In dt.Select("TextID = '" & textID & "'")
