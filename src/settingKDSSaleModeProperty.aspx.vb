@@ -54,7 +54,7 @@ Public Class Preferences_settingKDSSaleModeProperty
                     DisplayKDSSaleModePropertySetting()
                 End If
             Catch ex As Exception
-
+                dvErrorMsg.InnerHtml = ex.ToString
             End Try
 
         Else
@@ -105,7 +105,7 @@ Public Class Preferences_settingKDSSaleModeProperty
             cboShopName.Items.Add(li)
         Next
 
-        If cboShopName.Items.Count > 0 Then
+        If cboShopName.Items.Count > 1 Then
             cboShopName.SelectedIndex = 1
         Else
             cboShopName.SelectedIndex = 0
@@ -173,7 +173,7 @@ Public Class Preferences_settingKDSSaleModeProperty
             If (oldShopID <> dt.Rows(i)("ProductLevelID")) Then
                 retHTML = "<tr>"
                 sb.Append(retHTML)
-                retHTML = dt.Rows(i)("ProductLevelCode") & " : " & dt.Rows(i)("ProductLevelName")
+                retHTML = Server.HtmlEncode(dt.Rows(i)("ProductLevelCode") & " : " & dt.Rows(i)("ProductLevelName"))
                 sb.Append("<td align=""left"" class=""boldText"" colspan=""10"" >" & retHTML & "</td>")
                 retHTML = "</tr>"
                 sb.Append(retHTML)
@@ -188,7 +188,7 @@ Public Class Preferences_settingKDSSaleModeProperty
             retHTML = retHTML & " value=""" & dt.Rows(i)("ProductLevelID") & ":" & dt.Rows(i)("SaleModeID") & """ /></td>"
             sb.Append(retHTML)
 
-            retHTML = dt.Rows(i)("SaleModeName")
+            retHTML = Server.HtmlEncode(dt.Rows(i)("SaleModeName"))
             sb.Append("<td align=""left"" >" & retHTML & "</td>")
 
             If IsDBNull(dt.Rows(i)("KDSHeaderWarningTime")) Then
@@ -306,7 +306,7 @@ Public Class Preferences_settingKDSSaleModeProperty
         For i = 0 To dtPrinter.Rows.Count - 1
             value = dtPrinter.Rows(i)("PrinterID")
             If value = -1 OrElse value > 0 Then
-                printerName = CStr(dtPrinter.Rows(i)("PrinterName"))
+                printerName = Server.HtmlEncode(CStr(dtPrinter.Rows(i)("PrinterName")))
 
                 If selPrinter = dtPrinter.Rows(i)("PrinterID") Then
                     selString = "selected"
@@ -410,26 +410,23 @@ Public Class Preferences_settingKDSSaleModeProperty
         Next
 
         If (Request.Form("txtWarningTime") Is Nothing) Then
-            strValue = ""
+            arrWarningTime = {""}
         Else
-            strValue = Request.Form("txtWarningTime")
+            arrWarningTime = Request.Form.GetValues("txtWarningTime")
         End If
-        arrWarningTime = Split(strValue, ",")
 
         If (Request.Form("txtCriticalTime") Is Nothing) Then
-            strValue = ""
+            arrCriticalTime = {""}
         Else
-            strValue = Request.Form("txtCriticalTime")
+            arrCriticalTime = Request.Form.GetValues("txtCriticalTime")
         End If
-        arrCriticalTime = Split(strValue, ",")
 
 
         If (Request.Form("txtDisplayTimeAfterFinish") Is Nothing) Then
-            strValue = ""
+            arrDisplayTime = {""}
         Else
-            strValue = Request.Form("txtDisplayTimeAfterFinish")
+            arrDisplayTime = Request.Form.GetValues("txtDisplayTimeAfterFinish")
         End If
-        arrDisplayTime = Split(strValue, ",")
 
         If (Request.Form("cboIsPrintToPrinter") Is Nothing) Then
             strValue = ""

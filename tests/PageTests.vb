@@ -92,6 +92,9 @@ Public Class PageTests
         Assert.Equal({"5", "10", "2", "0", "0", "-1", "0", "0"}, {b.Field("txtWarningTime", 2), b.Field("txtCriticalTime", 2), b.Field("txtDisplayTimeAfterFinish", 2),
             b.Field("cboIsPrintToPrinter", 2), b.Field("cboIsPrintSummaryToPrinter", 2), b.Field("cboSummaryPrinterID", 2), b.Field("cboInsertToKDSTransaction", 2), b.Field("cboKDSSummaryType", 2)})
         Assert.Equal("1:1:1", b.Field("hdKDSSaleModeSetting", 1))
+        'Names from the database show as text
+        Assert.Contains(">Delivery &lt;Rider&gt;</td>", b.Html)
+        Assert.Contains(">Bar Printer &lt;Upstairs&gt;</option>", b.Html)
     End Sub
 
     <Fact>
@@ -107,7 +110,7 @@ Public Class PageTests
         b.Post(Nothing)
         Assert.Equal(9, b.Fields.Where(Function(f) f.Key = "hdShopSaleModeID").Count())
         Assert.Contains(">S01 : Central Shop</td>", b.Html)
-        Assert.Contains(">S03 : Riverside Shop</td>", b.Html)
+        Assert.Contains(">S03 : Riverside Shop &lt;Pier 3&gt;</td>", b.Html)
     End Sub
 
     <Theory>
@@ -120,6 +123,7 @@ Public Class PageTests
         b.Post(Nothing)
         b.SetField("txtWarningTime", 0, "12")
         b.SetField("txtCriticalTime", 0, "abc")
+        b.SetField("txtDisplayTimeAfterFinish", 0, "1,5")
         b.SetField("cboSummaryPrinterID", 0, "2")
         b.SetField("cboKDSSummaryType", 2, "1")
         b.SetField("hdKDSSaleModeSetting", 1, "1:0:1")
@@ -130,8 +134,9 @@ Public Class PageTests
         fresh.Open()
         fresh.SetField("cboShopName", 0, shop)
         fresh.Post(Nothing)
-        Assert.Equal({"12", "0", "2", "1", "1:0:1"}, {fresh.Field("txtWarningTime"), fresh.Field("txtCriticalTime"), fresh.Field("cboSummaryPrinterID"),
-            fresh.Field("cboKDSSummaryType", 2), fresh.Field("hdKDSSaleModeSetting", 1)})
+        'A comma typed in a box leaves the next row's value in place
+        Assert.Equal({"12", "0", "2", "2", "1", "1:0:1"}, {fresh.Field("txtWarningTime"), fresh.Field("txtCriticalTime"), fresh.Field("txtDisplayTimeAfterFinish", 1),
+            fresh.Field("cboSummaryPrinterID"), fresh.Field("cboKDSSummaryType", 2), fresh.Field("hdKDSSaleModeSetting", 1)})
     End Sub
 
     <Fact>
@@ -156,6 +161,13 @@ Public Class PageTests
                 b.Open()
                 Assert.Contains("<span id=""lblHeader"">KDS Test Header</span>", b.Html)
                 Assert.Equal("Save", b.Field("cmdSaveData"))
+            End Sub)
+        'A broken file shows its error
+        WithSiteFile("Language09.xml", Function(xml) xml.Substring(0, xml.Length \ 2),
+            Sub()
+                Dim b As New Browser
+                b.Open()
+                Assert.Contains("<div id=""dvErrorMsg"">System.Xml.XmlException", b.Html)
             End Sub)
     End Sub
 
