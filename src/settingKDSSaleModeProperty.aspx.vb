@@ -372,8 +372,8 @@ Public Class Preferences_settingKDSSaleModeProperty
         Dim arrWarningTime(), arrCriticalTime(), arrDisplayTime(), arrPrinterID(), arrKDSSummaryType() As String
         Dim arrPrintToPrinter(), arrPrintSummaryToPrinter(), arrInsertToKDSTransaction() As String
         Dim tempShopID As String
-        Dim shopID(), saleModeID(), warningTime(), criticalTime(), displayTime(), printerID(), kdsSummary() As Integer
-        Dim printToPrinter(), printSummaryToPrinter(), insertToKDSTransaction(), kdsPrintForm(), sortingBy() As Integer
+        Dim shopID(), saleModeID(), warningTime(), criticalTime(), displayTime(), isPrintKDSOrderNo(), kdsSummary() As Integer
+        Dim printToPrinter(), printSummaryToPrinter(), insertToKDSTransaction(), kdsPrintForm(), insertKDSWhenAddOrder() As Integer
         Dim oldTempShopID As Integer
         Dim doProcess As Boolean
         Dim strSQL As StringBuilder
@@ -471,19 +471,19 @@ Public Class Preferences_settingKDSSaleModeProperty
         arrData = Split(strValue, ",")
 
         ReDim kdsPrintForm(-1)
-        ReDim printerID(-1)
-        ReDim sortingBy(-1)
+        ReDim isPrintKDSOrderNo(-1)
+        ReDim insertKDSWhenAddOrder(-1)
         For arrIndex = 0 To arrData.Length - 1
             arrShopSaleModeID = Split(arrData(arrIndex), ":")
 
             ReDim Preserve kdsPrintForm(arrIndex)
             kdsPrintForm(arrIndex) = GetIntValueFromArrayString(arrShopSaleModeID, 0, 0)
 
-            ReDim Preserve printerID(arrIndex)
-            printerID(arrIndex) = GetIntValueFromArrayString(arrShopSaleModeID, 1, 0)
+            ReDim Preserve isPrintKDSOrderNo(arrIndex)
+            isPrintKDSOrderNo(arrIndex) = GetIntValueFromArrayString(arrShopSaleModeID, 1, 0)
 
-            ReDim Preserve sortingBy(arrIndex)
-            sortingBy(arrIndex) = GetIntValueFromArrayString(arrShopSaleModeID, 2, 0)
+            ReDim Preserve insertKDSWhenAddOrder(arrIndex)
+            insertKDSWhenAddOrder(arrIndex) = GetIntValueFromArrayString(arrShopSaleModeID, 2, 0)
         Next
 
         strSQL = New StringBuilder
@@ -553,7 +553,7 @@ Public Class Preferences_settingKDSSaleModeProperty
 
                 strSQL.Append(KDSSettingSQL.StringForAddKDSSaleModePropertySetting(saleModeID(arrIndex), shopID(arrIndex), CInt(arrWarningTime(arrIndex)), CInt(arrCriticalTime(arrIndex)), CInt(arrPrintToPrinter(arrIndex)), CInt(arrPrintSummaryToPrinter(arrIndex)), arrPrinterID(arrIndex), _
                 CInt(arrInsertToKDSTransaction(arrIndex)), _
-                CInt(arrDisplayTime(arrIndex)), CInt(arrKDSSummaryType(arrIndex)), kdsPrintForm(arrIndex), printerID(arrIndex), sortingBy(arrIndex)) & ", ")
+                CInt(arrDisplayTime(arrIndex)), CInt(arrKDSSummaryType(arrIndex)), kdsPrintForm(arrIndex), isPrintKDSOrderNo(arrIndex), insertKDSWhenAddOrder(arrIndex)) & ", ")
 
 
                 countLoop = countLoop + 1
