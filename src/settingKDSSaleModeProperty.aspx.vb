@@ -42,7 +42,7 @@ Public Class Preferences_settingKDSSaleModeProperty
                 'Open Database Connection
                 objCnn = dbUtil.EstablishConnection
                 'open file to get Language Text
-                SetLangaugeDataTable()
+                SetLanguageDataTable()
 
                 If Not Page.IsPostBack Then
                     SetTextInLabel()
@@ -68,7 +68,7 @@ Public Class Preferences_settingKDSSaleModeProperty
 
     End Sub
 
-    Private Sub SetLangaugeDataTable()
+    Private Sub SetLanguageDataTable()
         Dim strApplicationPath, strLanguageFileName As String
         Dim strTableName As String
         Dim intDefaultLangID As Integer = 9016
