@@ -95,7 +95,7 @@ Public Class Preferences_settingKDSSaleModeProperty
         '------------------------------- Select All Shop ---------------------------------
         li = New ListItem
         li.Text = BackOfficeReport.GetLanguageText(dtLangData, 3, strLangColumnName, "--- All Shop ---")
-        li.Value = CInt(0)
+        li.Value = "0"
         cboShopName.Items.Add(li)
 
         For i = 0 To dt.Rows.Count - 1
@@ -295,7 +295,6 @@ Public Class Preferences_settingKDSSaleModeProperty
     End Sub
 
     Private Function CreateSelectElementForKDSPrinter(ByVal selectControlName As String, ByVal dtPrinter As DataTable, ByVal selPrinter As Integer) As String
-        Dim Str As String
         Dim sb As StringBuilder
         Dim value As Object
         Dim printerName, selString As String
@@ -318,13 +317,10 @@ Public Class Preferences_settingKDSSaleModeProperty
         Next
 
         sb.Append("</select>")
-        Str = sb.ToString
-
-        Return Str
+        Return sb.ToString
     End Function
 
     Private Function CreateSelectElementForKDSSetting(ByVal selectControlName As String, ByVal strDisplayName() As String, ByVal controlValue() As Integer, ByVal selValue As Integer) As String
-        Dim Str As String
         Dim sb As StringBuilder
         Dim selString As String
         Dim i As Integer
@@ -341,9 +337,7 @@ Public Class Preferences_settingKDSSaleModeProperty
         Next
 
         sb.Append("</select>")
-        Str = sb.ToString
-
-        Return Str
+        Return sb.ToString
     End Function
 
     Private Sub SetTextInLabel()
