@@ -114,10 +114,10 @@ Public Class Preferences_settingKDSSaleModeProperty
 
     Private Sub DisplayKDSSaleModePropertySetting()
         Dim dt, dtPrinter As DataTable
-        Dim i, j, printerSeq As Integer
+        Dim i, printerSeq As Integer
         Dim strShopID As String
         Dim sb As StringBuilder
-        Dim arrValue1(), arrValue2(), arrValue3(), arrValue4(), arrValue5(), arrValue6(), arrValue7(), arrValue8(), arrValue9(), arrValue10() As String
+        Dim arrValue1(), arrValue2(), arrValue3(), arrValue4() As String
         Dim retHTML As String
         Dim intValue1(), intValue2(), intValue3() As Integer
         Dim oldShopID As Integer
@@ -352,26 +352,19 @@ Public Class Preferences_settingKDSSaleModeProperty
     End Sub
 
     Private Sub SaveData()
-        Dim i, j, k, arrIndex As Integer
-        Dim arrField() As String
-        Dim tempField As String
-        Dim dtCheck As DataTable
-        Dim cmd As MySqlCommand
+        Dim arrIndex As Integer
         Dim objTrans As MySqlTransaction
-        Dim hasError As Boolean
-        Dim errMsg As String
         Dim dtNow As DateTime
         Dim strShopID As String
         Dim arrShopSaleModeID(), arrData() As String
         Dim arrWarningTime(), arrCriticalTime(), arrDisplayTime(), arrPrinterID(), arrKDSSummaryType() As String
         Dim arrPrintToPrinter(), arrPrintSummaryToPrinter(), arrInsertToKDSTransaction() As String
-        Dim tempShopID As String
-        Dim shopID(), saleModeID(), warningTime(), criticalTime(), displayTime(), isPrintKDSOrderNo(), kdsSummary() As Integer
-        Dim printToPrinter(), printSummaryToPrinter(), insertToKDSTransaction(), kdsPrintForm(), insertKDSWhenAddOrder() As Integer
+        Dim shopID(), saleModeID(), isPrintKDSOrderNo() As Integer
+        Dim kdsPrintForm(), insertKDSWhenAddOrder() As Integer
         Dim oldTempShopID As Integer
         Dim doProcess As Boolean
         Dim strSQL As StringBuilder
-        Dim strValue, tempValue As String
+        Dim strValue As String
         Dim countLoop As Integer
 
         dvUpdateText.InnerText = ""
